@@ -4,8 +4,6 @@ Option Infer Off
 Imports System.Runtime.InteropServices
 Imports System.Text.RegularExpressions
 
-<Guid("621BB7D3-38AF-4DED-9EA4-84E9D4621ACB")> _
-<ClassInterface(ClassInterfaceType.None)> _
 <Microsoft.VisualBasic.ComClass("621BB7D3-38AF-4DED-9EA4-84E9D4621ACB", "76323DBC-3B06-41C6-A6CD-47BFECAFD7D0", "603FE7B0-83AA-42CB-BC25-AAC39288EE0B")> _
 Public Class AutoResponse
     Public Const ClassId As String = "621BB7D3-38AF-4DED-9EA4-84E9D4621ACB"

@@ -1,7 +1,5 @@
 Imports System.Runtime.InteropServices
 
-<ClassInterface(ClassInterfaceType.None)> _
-<Guid("B48AC6F0-ADBA-44de-9CEC-298F187E8762")> _
 <Microsoft.VisualBasic.ComClass("B48AC6F0-ADBA-44de-9CEC-298F187E8762", "5BE65DCD-F6A2-4d51-A218-B80F9EDF6617", "94B138F4-0A38-40b4-8F95-DCC92D9273CA")> _
 Public Class VStringObjectDictionary
     Public Const ClassId As String = "B48AC6F0-ADBA-44de-9CEC-298F187E8762"
