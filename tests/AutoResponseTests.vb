@@ -1,0 +1,24 @@
+Imports System.Text
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class AutoResponseTests
+    <Fact>
+    Public Sub FindQuestionIgnoresAccentsAndFollowsTheKeyItHandsBack()
+        Dim file As String = Path.GetTempFileName()
+        IO.File.WriteAllText(file, "Xin chao:::Chào bạn" & vbCrLf &
+                             "Giá bao nhiêu:::Bạn hỏi giá món nào?" & vbCrLf &
+                             vbTab & "áo sơ mi:::Áo 100k" & vbCrLf &
+                             vbTab & "quần:::Quần 200k" & vbCrLf, Encoding.UTF8)
+        Dim responder As New AutoResponse
+        responder.LoadTreeViewFromFile(file)
+
+        Assert.Equal("Chào bạn", responder.FindQuestion("XIN CHÀO anh", ""))
+        Dim key As String = ""
+        Assert.Equal("Bạn hỏi giá món nào?", responder.FindQuestion("gia bao nhieu vay", "", key))
+        Assert.Equal("2", key)
+        Assert.Equal("Quần 200k", responder.FindQuestion("cái QUAN", key))
+        Assert.Equal("Áo 100k", responder.FindQuestion("ao so mi", key))
+        Assert.Equal("", responder.FindQuestion("tạm biệt", key))
+    End Sub
+End Class
