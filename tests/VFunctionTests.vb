@@ -1,6 +1,3 @@
-Imports System.Linq
-Imports System.Text.RegularExpressions
-
 Public Class VFunctionTests
     Private ReadOnly functions As New VFunction
 
@@ -78,6 +75,13 @@ Public Class VFunctionTests
         Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\VListViewTests", "Name", "value")
         Assert.Equal("value", functions.ReadRegistry("HKEY_CURRENT_USER\Software\VListViewTests", "Name", "default"))
         Assert.Equal("default", functions.ReadRegistry("HKEY_CURRENT_USER\Software\VListViewTests", "Missing", "default"))
+    End Sub
+
+    <Fact>
+    Public Sub WaitReturnsAfterTheGivenMilliseconds()
+        Dim watch As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+        functions.Wait(300)
+        Assert.InRange(watch.ElapsedMilliseconds, 300, 3000)
     End Sub
 
     <Fact>
