@@ -236,18 +236,18 @@ Public Class ImapMailClient
     End Function
 
     ''' <summary>
-    ''' Reads the size from the third space-separated token. For "+OK 3 1520" that gives 1520; if
-    ''' parsing fails it returns 0 and raises a Warning.
+    ''' Reads the size from "RFC822.SIZE nnn" in the FETCH reply. For "* 3 FETCH (RFC822.SIZE 1520)"
+    ''' that gives 1520; if parsing fails it returns 0 and raises a Warning.
     ''' </summary>
     Public Function GetEmailSize(ByVal msg_number As Integer) As Integer
         EnsureState(ImapConnectionStateEnum.Connected)
         'this function is for one mail size only.
         Dim Respons As String = Nothing
-        executeCommand("LIST " & msg_number.ToString, Respons)
+        executeCommand("tag1 FETCH " & msg_number.ToString & " RFC822.SIZE", Respons)
         Dim MailSize As Integer = 0
-        Dim arrString() As String = Respons.Split(" "c)
-        If arrString.Length < 3 OrElse Not Integer.TryParse(arrString(2), MailSize) Then
-            CallWarning("GetEmailSize", Respons, "'+OK int int' format expected (EmailId, EmailSize)")
+        Dim SizeMatch As Match = Regex.Match(Respons, "RFC822\.SIZE ([0-9]+)", RegexOptions.IgnoreCase)
+        If Not SizeMatch.Success OrElse Not Integer.TryParse(SizeMatch.Groups(1).Value, MailSize) Then
+            CallWarning("GetEmailSize", Respons, "'* int FETCH (RFC822.SIZE int)' format expected (EmailId, EmailSize)")
         End If
         Return MailSize
     End Function
