@@ -41,7 +41,8 @@ Public Class AutoResponse
                     GoTo jumpToSendContent
                 End If
             Next
-            If node.Level <= 0 Then
+            ' The questions hang under the root node treeNodes, so a top-level one is at Level 1.
+            If node.Level <= 1 Then
                 GoTo jumpToFindAnswerInParentNode
             End If
         End If

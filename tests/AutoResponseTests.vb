@@ -9,6 +9,7 @@ Public Class AutoResponseTests
         IO.File.WriteAllText(file, "Xin chao:::Chào bạn" & vbCrLf &
                              "Giá bao nhiêu:::Bạn hỏi giá món nào?" & vbCrLf &
                              vbTab & "áo sơ mi:::Áo 100k" & vbCrLf &
+                             vbTab & vbTab & "màu trắng:::Còn hàng" & vbCrLf &
                              vbTab & "quần:::Quần 200k" & vbCrLf, Encoding.UTF8)
         Dim responder As New AutoResponse
         responder.LoadTreeViewFromFile(file)
@@ -18,7 +19,13 @@ Public Class AutoResponseTests
         Assert.Equal("Bạn hỏi giá món nào?", responder.FindQuestion("gia bao nhieu vay", "", key))
         Assert.Equal("2", key)
         Assert.Equal("Quần 200k", responder.FindQuestion("cái QUAN", key))
-        Assert.Equal("Áo 100k", responder.FindQuestion("ao so mi", key))
-        Assert.Equal("", responder.FindQuestion("tạm biệt", key))
+        Dim shirtKey As String = ""
+        Assert.Equal("Áo 100k", responder.FindQuestion("ao so mi", key, shirtKey))
+        Assert.Equal("Còn hàng", responder.FindQuestion("mau trang", shirtKey))
+        ' with no follow-up matching, a top-level question's key ends the search, a deeper one
+        ' falls back to the top-level questions
+        Assert.Equal("", responder.FindQuestion("xin chao", key))
+        Assert.Equal("Chào bạn", responder.FindQuestion("xin chao", shirtKey))
+        Assert.Equal("", responder.FindQuestion("tạm biệt", shirtKey))
     End Sub
 End Class
