@@ -16,6 +16,10 @@ Public Property Appearance() As AppearanceControl
 			Return _Appearance
 		End Get
 		Set(ByVal value As AppearanceControl)
+			If _Appearance IsNot Nothing Then
+				RemoveHandler _Appearance.AppearanceChanged, AddressOf AppearanceControl_AppearanceChanged
+				RemoveHandler _Appearance.Disposed, AddressOf AppearanceControl_Disposed
+			End If
 			_Appearance = value
 			If value IsNot Nothing Then Me.Renderer = value.Renderer
 			Me.Invalidate()

@@ -26,6 +26,13 @@ Public Class ControlsTests
         Assert.Null(control.Appearance)
         Assert.IsType(Of ToolStripProfessionalRenderer)(control.Renderer)
         Assert.NotSame(renderer, control.Renderer)
+
+        ' a component that is no longer the control's appearance no longer reaches it
+        Dim other As New AppearanceControl
+        control.Appearance = other
+        control.Appearance = Nothing
+        other.Renderer = New ToolStripProfessionalRenderer
+        Assert.NotSame(other.Renderer, control.Renderer)
     End Sub
 
     Private Class TestTreeView
