@@ -79,10 +79,13 @@ Public Class ImapTests
         Dim imap As ImapMailClient = Client()
         imap.Connect()
         Assert.True(imap.SelectFolder("INBOX"))
+        ' an auto reconnect selects the folder again before the command is resent
+        imap.IsAutoReconnect = True
+        imap.isDebug = True
         Dim header As String = imap.GetMessageHeader(1)
         Assert.Contains("Subject: First message", header)
         Assert.Contains("From: Bob <bob@example.com>", header)
-        Assert.Contains(First.Substring(256), imap.GetMessage(1))
+        Assert.Contains(First, imap.GetMessage(1))
         Assert.Equal(First.Length, imap.GetEmailSize(1))
         Dim uids As List(Of EmailUid) = Nothing
         Assert.True(imap.ExecuteUID(0, uids))
@@ -92,6 +95,10 @@ Public Class ImapTests
         Assert.True(imap.ExecuteExpunge())
         imap.ExecuteUID(0, uids)
         Assert.Equal({2}, uids.Select(Function(uid) uid.Uid))
-        imap.ExecuteLogout()
+
+        ' the server closes the connection: the reply so far is no OK
+        Diagnostics.Process.Start("doveadm", "-c " & Path.Combine(Environment.GetEnvironmentVariable("IMAP_DIR"), "dovecot.conf") & " kick alice").WaitForExit()
+        Threading.Thread.Sleep(200)
+        Assert.Throws(Of ImapException)(Function() imap.GetMessageHeader(1))
     End Sub
 End Class

@@ -151,6 +151,8 @@ Public Class ImapMailClient
             CallWarning("connect", "", "Connect command received, but connection state is: " & m_ImapConnectionState.ToString())
             Exit Sub
         End If
+        ' A new session has no folder selected; a reconnect selects the last one again.
+        If isTimeoutReconnect = False Then m_selectedFolder = Nothing
 
         Try
             CallTrace("   Connect at port {0}", m_port)
@@ -309,6 +311,7 @@ Public Class ImapMailClient
         Return ""
     End Function
 
+    Private m_selectedFolder As String
     ''' <summary>
     ''' An empty reply returns False, and a non-OK status throws. Message numbers in later FETCH and
     ''' STORE calls refer to the folder selected here.
@@ -324,6 +327,7 @@ Public Class ImapMailClient
             If resp.Status <> ImapCommandResultStatus.Ok Then
                 Throw New ImapException("Cannot Select this folder" & vbLf & "Message: " & Respons)
             End If
+            m_selectedFolder = FolderName
             Return True
         End If
     End Function
@@ -343,9 +347,8 @@ Public Class ImapMailClient
     Public Function GetMessage(ByVal mailIndex As Integer) As String
         EnsureState(ImapConnectionStateEnum.Connected)
         Dim Respons As String = Nothing
-        ' The partial fetch starts at octet 256 and takes up to 10240 octets, so the first 256
-        ' octets of the message are not returned.
-        executeCommand("tag1 FETCH " & mailIndex & " (BODY.PEEK[]<256.10240>)", Respons)
+        ' PEEK leaves \Seen unset; the whole message comes back inside the raw reply.
+        executeCommand("tag1 FETCH " & mailIndex & " (BODY.PEEK[])", Respons)
         Dim resp As New ImapCommandResult("tag1", GetLastLine(Respons))
         If resp.Status <> ImapCommandResultStatus.Ok Then
             Throw New ImapException("Cannot Select this folder" & vbLf & "Message: " & Respons)
@@ -469,13 +472,15 @@ Public Class ImapMailClient
         End Try
         ImapStream.Flush()
         'Read Server Respone'
+readResponse:
         response = Nothing
         Try
             Dim oneLine As String = ImapStreamReader.ReadLine()
             response = oneLine
-            ' Keeps reading while the reader reports pending data or the last line is not tagged.
-            ' Lines are joined with CRLF so that GetLastLine can find the status line.
-            Do While (ImapStreamReader.Peek()) >= 0 Or oneLine.StartsWith("tag1", System.StringComparison.CurrentCultureIgnoreCase) = False
+            ' Keeps reading while the reader reports pending data or the last line is not tagged,
+            ' until the server closes the connection. Lines are joined with CRLF so that
+            ' GetLastLine can find the status line.
+            Do While oneLine IsNot Nothing AndAlso ((ImapStreamReader.Peek()) >= 0 Or oneLine.StartsWith("tag1", System.StringComparison.CurrentCultureIgnoreCase) = False)
                 oneLine = ImapStreamReader.ReadLine()
                 response &= vbCrLf & oneLine
 
@@ -483,8 +488,8 @@ Public Class ImapMailClient
         Catch ex As IOException
             isException = executeReconnect(ex, command, commandBytes)
             If isException Then
-                ' After a reconnect and resend, only the next single line is kept as the response.
-                response = ImapStreamReader.ReadLine()
+                ' After a reconnect and resend, the whole reply is read afresh.
+                GoTo readResponse
             Else
                 Throw
             End If
@@ -517,9 +522,10 @@ Public Class ImapMailClient
                         Try
                             isTimeoutReconnect = True
                             CallTrace("   try to auto reconnect")
-                            ' Connect logs in again but selects no folder before the command is
-                            ' resent. Its exceptions propagate to the caller.
+                            ' Connect logs in again and the selected folder is selected again
+                            ' before the command is resent. Their exceptions propagate to the caller.
                             Me.Connect()
+                            If m_selectedFolder IsNot Nothing Then SelectFolder(m_selectedFolder)
                             CallTrace("   reconnect successful, try to resend command")
                             ' The password is masked in the trace.
                             CallTrace("Tx '{0}'", If(command.StartsWith("tag1 LOGIN", StringComparison.OrdinalIgnoreCase), "tag1 LOGIN ***", command))
