@@ -42,12 +42,12 @@ Module mEncrypt
 
     'function to handle Encrypting and Decrypting
     Public Function EncryptOrDecryptFile(ByVal strInputFile As String, ByVal strOutputFile As String, ByVal Key As String, ByVal Direction As VFunction.CryptoAction) As Boolean
+        'Define Necessary Objects
+        Dim Input As FileStream = Nothing
+        Dim Output As FileStream = Nothing
         Try
 
 
-            'Define Necessary Objects
-            Dim Input As FileStream = Nothing
-            Dim Output As FileStream = Nothing
             Dim crKey As Byte() = CreateKey(Key)
             Dim crIV As Byte() = CreateIV(Key)
 
@@ -83,7 +83,9 @@ Module mEncrypt
             'Return Success
             EncryptOrDecryptFile = True
         Catch ex As Exception
-            'Return Failure
+            'Release the files, then return Failure
+            If Input IsNot Nothing Then Input.Close()
+            If Output IsNot Nothing Then Output.Close()
             EncryptOrDecryptFile = False
         End Try
 

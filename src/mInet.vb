@@ -196,6 +196,9 @@ Module mInet
             Exit Function
         End If
 
+        ' A percent sign is escaped first, before the escapes below bring in their own.
+        PostData = Replace(PostData, "%", "%25")
+
         ' replace vbcrlf with <br> for VBB
         If ForumType = "VBB" Then
             ' CRLF pairs are replaced first so each pair becomes one break token instead of two.
@@ -252,6 +255,10 @@ Module mInet
                         BufferS = "+"
                     Case ";"
                         BufferS = "%3B"
+                    Case "+"
+                        BufferS = "%2B"
+                    Case "="
+                        BufferS = "%3D"
 
                     Case Else
 

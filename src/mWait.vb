@@ -49,9 +49,9 @@ Module mWait
         Dim lBusy As Integer
         Dim lResult As Integer
 
-        ' A named timer is shared by name, so a second open gets the existing object. Declare
-        ' functions record the Win32 error, which LastDllError reads next.
-        hTimer = CreateWaitableTimer(CType(0, IntPtr), True, "UltraTimer2")
+        ' An empty name gives an unnamed timer, so each call, nested or in another instance,
+        ' waits on its own. Declare functions record the Win32 error, which LastDllError reads next.
+        hTimer = CreateWaitableTimer(CType(0, IntPtr), True, "")
         If Err.LastDllError <> ERROR_ALREADY_EXISTS Then
             ft.dwLowDateTime = -1
             ft.dwHighDateTime = -1

@@ -16,6 +16,10 @@ Public Class VFunctionTests
         Dim wrongOk As Boolean = functions.EncryptOrDecryptFile(encrypted, wrong, "other", VFunction.CryptoAction.ActionDecrypt)
         Assert.False(wrongOk AndAlso File.ReadAllBytes(wrong).SequenceEqual(data))
         Assert.False(functions.EncryptOrDecryptFile(input & ".missing", wrong, "pass word", VFunction.CryptoAction.ActionEncrypt))
+        ' a failed decryption (the input is no whole number of blocks) leaves no file open
+        Assert.False(functions.EncryptOrDecryptFile(input, wrong, "pass word", VFunction.CryptoAction.ActionDecrypt))
+        File.Delete(input)
+        File.WriteAllText(wrong, "")
     End Sub
 
     <Fact>
@@ -58,6 +62,7 @@ Public Class VFunctionTests
         Assert.Equal("caf%E9", functions.PostEncode("café", "VBB", False))
         Assert.Equal("café", functions.PostEncode("café"))
         Assert.Equal("", functions.PostEncode(""))
+        Assert.Equal("1%2B1%3D2+50%25", functions.PostEncode("1+1=2 50%"))
     End Sub
 
     <Fact>
