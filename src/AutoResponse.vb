@@ -96,10 +96,10 @@ jumpToSendContent:
                     ReDim Preserve dataArr(lastLevel)
                 End If
                 ' Each line has the form "question:::answer". Text after a second ":::" is
-                ' ignored.
+                ' ignored, and a line with no ":::" gets an empty answer.
                 data2 = Split(Item.Trim, ":::")
                 data1 = data2(0)
-                data2 = data2(1)
+                data2 = If(data2.Length > 1, data2(1), "")
 
                 ' Keys are running counts over non-blank lines, starting at 1. They become node
                 ' names, which FindQuestion looks up.

@@ -10,7 +10,9 @@ Public Class AutoResponseTests
                              "Giá bao nhiêu:::Bạn hỏi giá món nào?" & vbCrLf &
                              vbTab & "áo sơ mi:::Áo 100k" & vbCrLf &
                              vbTab & vbTab & "màu trắng:::Còn hàng" & vbCrLf &
-                             vbTab & "quần:::Quần 200k" & vbCrLf, Encoding.UTF8)
+                             vbTab & "quần:::Quần 200k" & vbCrLf &
+                             "Cam on" & vbCrLf &
+                             "Hen gap lai:::Hẹn gặp lại" & vbCrLf, Encoding.UTF8)
         Dim responder As New AutoResponse
         responder.LoadTreeViewFromFile(file)
 
@@ -27,5 +29,7 @@ Public Class AutoResponseTests
         Assert.Equal("", responder.FindQuestion("xin chao", key))
         Assert.Equal("Chào bạn", responder.FindQuestion("xin chao", shirtKey))
         Assert.Equal("", responder.FindQuestion("tạm biệt", shirtKey))
+        ' a line with no ":::" is a question with an empty answer, and loading goes on after it
+        Assert.Equal("Hẹn gặp lại", responder.FindQuestion("hen gap lai", ""))
     End Sub
 End Class
