@@ -14,12 +14,18 @@ Module MailMessageExtension
         Dim _mailWriterType As Type = _assembly.GetType("System.Net.Mail.MailWriter")
         ' FileMode.Create overwrites an existing file.
         Dim _fileStream As New FileStream(FileName, FileMode.Create)
-        Dim _mailWriterContructor As ConstructorInfo = _mailWriterType.GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Type() {GetType(Stream)}, Nothing)
-        Dim _mailWriter As Object = _mailWriterContructor.Invoke(New Object() {_fileStream})
-        Dim _sendMethod As MethodInfo = GetType(MailMessage).GetMethod("Send", BindingFlags.NonPublic Or BindingFlags.Instance)
-        _sendMethod.Invoke(Message, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {_mailWriter, True, True}, Nothing)
-        ' The FileStream is not closed separately; the output ends through the writer's Close.
-        Dim _closeMethod As MethodInfo = _mailWriter.[GetType]().GetMethod("Close", BindingFlags.NonPublic Or BindingFlags.Instance)
-        _closeMethod.Invoke(_mailWriter, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {}, Nothing)
+        Try
+            Dim _mailWriterContructor As ConstructorInfo = _mailWriterType.GetConstructor(BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Type() {GetType(Stream)}, Nothing)
+            Dim _mailWriter As Object = _mailWriterContructor.Invoke(New Object() {_fileStream})
+            Dim _sendMethod As MethodInfo = GetType(MailMessage).GetMethod("Send", BindingFlags.NonPublic Or BindingFlags.Instance)
+            _sendMethod.Invoke(Message, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {_mailWriter, True, True}, Nothing)
+            ' On success the FileStream is not closed separately; the output ends through the writer's Close.
+            Dim _closeMethod As MethodInfo = _mailWriter.[GetType]().GetMethod("Close", BindingFlags.NonPublic Or BindingFlags.Instance)
+            _closeMethod.Invoke(_mailWriter, BindingFlags.NonPublic Or BindingFlags.Instance, Nothing, New Object() {}, Nothing)
+        Catch
+            ' A failed lookup or call releases the file before the error goes on to the caller.
+            _fileStream.Close()
+            Throw
+        End Try
     End Sub
 End Module

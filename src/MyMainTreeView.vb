@@ -22,8 +22,10 @@ Friend Class MyMainTreeView
         If foreColor = Color.Empty Then foreColor = e.Node.TreeView.ForeColor
 
         ' Every node's Tag must be a MainTreeView.NodeTag, or this throws during painting. The
-        ' text is rebuilt from the tag on every draw.
-        e.Node.Text = DirectCast(e.Node.Tag, MainTreeView.NodeTag).Text + " (" & CStr(123) & ")"
+        ' text is rebuilt from the tag on every draw, and set only when it differs, since setting
+        ' it repaints the node.
+        Dim text As String = DirectCast(e.Node.Tag, MainTreeView.NodeTag).Text + " (" & CStr(123) & ")"
+        If e.Node.Text <> text Then e.Node.Text = text
 
         ' The selection highlight shows only while the control has focus. Unfocused, the selected
         ' node paints like any other.

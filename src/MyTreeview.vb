@@ -53,17 +53,20 @@ Public Class MyTreeView
         If Me.DrawSelectedItem = False Then
             If e.Node.Equals(Me.Hot_Tracking_Node) Then
                 e.Graphics.FillRectangle(aBrush, e.Bounds)
+                aBrush.Dispose()
                 Exit Sub
             End If
         Else
             If e.Node.Equals(Me.SelectedNode) Then
-                e.Graphics.FillRectangle(New SolidBrush(System.Drawing.ColorTranslator.FromHtml("#c0dcea")), e.Bounds)
+                aBrush.Color = System.Drawing.ColorTranslator.FromHtml("#c0dcea")
+                e.Graphics.FillRectangle(aBrush, e.Bounds)
             Else
                 If e.Node.Equals(Me.Hot_Tracking_Node) Then
                     e.Graphics.FillRectangle(aBrush, e.Bounds)
                 End If
             End If
         End If
+        aBrush.Dispose()
 
        
     End Sub
@@ -72,7 +75,7 @@ Public Class MyTreeView
     End Sub
 
     Private Sub Timer1_Tick(sender As System.Object, e As System.EventArgs) Handles Timer1.Tick
-        currentNode = Me.GetNodeAt(System.Windows.Forms.Cursor.Position.X - Me.Left, System.Windows.Forms.Cursor.Position.Y - Me.Top)
+        currentNode = Me.GetNodeAt(Me.PointToClient(System.Windows.Forms.Cursor.Position))
 
         If currentNode IsNot Hot_Tracking_Node Then
             Hot_Tracking_Node = currentNode
