@@ -51,11 +51,11 @@ Module mWait
 
         ' An empty name gives an unnamed timer, so each call, nested or in another instance,
         ' waits on its own. Declare functions record the Win32 error, which LastDllError reads next.
-        hTimer = CreateWaitableTimer(CType(0, IntPtr), True, "")
+        hTimer = CreateWaitableTimer(IntPtr.Zero, True, "")
         If Err.LastDllError <> ERROR_ALREADY_EXISTS Then
             ft.dwLowDateTime = -1
             ft.dwHighDateTime = -1
-            lResult = CInt(SetWaitableTimer(hTimer, ft, 0, CType(0, IntPtr), CType(0, IntPtr), False))
+            lResult = CInt(SetWaitableTimer(hTimer, ft, 0, IntPtr.Zero, IntPtr.Zero, False))
         End If
 
         lUnits = 4294967296
@@ -72,7 +72,7 @@ Module mWait
             ft.dwHighDateTime = ft.dwHighDateTime + 1
         End If
         ft.dwLowDateTime = CInt(lDelayLow)
-        lResult = CInt(SetWaitableTimer(hTimer, ft, 0, CType(0, IntPtr), CType(0, IntPtr), False))
+        lResult = CInt(SetWaitableTimer(hTimer, ft, 0, IntPtr.Zero, IntPtr.Zero, False))
 
         Do
             ' Returns WAIT_OBJECT_0 when the timer fires and 1 when input arrives. DoEvents keeps
