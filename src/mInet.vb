@@ -9,8 +9,8 @@ Module mInet
     ''' </summary>
     Public Function GetTimeDistance(ByVal Time As Date, ByVal Language1 As String, ByVal Language2 As String, ByVal Language3 As String, ByVal Language4 As String) As Object
         Dim strMsg As String
-        Dim J As Long
-        Dim i As Long
+        Dim iDays As Long
+        Dim iHours As Long
         Dim iMinutes As Long
         Dim iSeconds As Long
 
@@ -20,14 +20,14 @@ Module mInet
         ' Language4 gets the negative seconds.
         iSeconds = DateDiff(DateInterval.Second, Time, Now)
         iMinutes = iSeconds \ 60
-        i = iSeconds \ 3600
-        J = iSeconds \ 86400
+        iHours = iSeconds \ 3600
+        iDays = iSeconds \ 86400
 
-        ' 90061 seconds gives J=1, i=25, so Language1 gets %1=1 day and %2=25 Mod 24=1 hour.
-        If J > 0 Then
-            strMsg = Language1.Replace("%1", J).Replace("%2", i Mod 24)
-        ElseIf i > 0 Then
-            strMsg = Language2.Replace("%1", i).Replace("%2", iMinutes Mod 60)
+        ' 90061 seconds gives iDays=1, iHours=25, so Language1 gets %1=1 day and %2=25 Mod 24=1 hour.
+        If iDays > 0 Then
+            strMsg = Language1.Replace("%1", iDays).Replace("%2", iHours Mod 24)
+        ElseIf iHours > 0 Then
+            strMsg = Language2.Replace("%1", iHours).Replace("%2", iMinutes Mod 60)
         ElseIf iMinutes > 0 Then
             strMsg = Language3.Replace("%1", iMinutes).Replace("%2", iSeconds Mod 60)
         Else
@@ -89,7 +89,6 @@ Module mInet
     End Function
 
     Public Function ExtractEmail(ByVal RawMessage As String) As String
-        Dim m As System.Text.RegularExpressions.Match
         Dim p As System.Text.RegularExpressions.Regex
         Dim mc As System.Text.RegularExpressions.MatchCollection
 
@@ -112,11 +111,8 @@ Module mInet
     End Enum
 
     Public Function IsBounceMessage(ByVal RawMessage As String, ByVal RawBody As String, ByVal SubjectMatch As String, ByVal BodyMatch As String, ByVal FromMatch As String, ByVal FromMatchOperator As EnumOperator, ByVal BodyMatchOperator As EnumOperator) As Boolean
-        Dim m As System.Text.RegularExpressions.Match
         Dim p As System.Text.RegularExpressions.Regex
         Dim mc As System.Text.RegularExpressions.MatchCollection
-        Dim strSubject As String
-        Dim strFrom As String
 
         ' The first Subject line anywhere in RawMessage is used, label included, so SubjectMatch
         ' is tested against "Subject: ..." as a whole.
