@@ -455,7 +455,7 @@ Public Class ImapMailClient
         'This function do the job to send a command to imap server and return the respone (position item)
         ' return true if successful
         'if false (error), the respone param (by reference will contain error Message)
-        Dim commandBytes As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes((command & CRLF).ToCharArray)
+        Dim commandBytes As Byte() = System.Text.ASCIIEncoding.ASCII.GetBytes(command & CRLF)
         Dim isException As Boolean = False
         Try
             ImapStream.Write(commandBytes, 0, commandBytes.Length)
@@ -563,8 +563,6 @@ readResponse:
                 response = ImapStreamReader.ReadLine()
             Loop
         Catch ex As Exception
-            'While runtime error, we set the respone = error Message'
-            Dim ErrorMessage As String = ex.Message
         End Try
         If response Is Nothing Then
             Throw New ImapException("Server " & m_imapServer & " has not responded, timeout has occured.")
