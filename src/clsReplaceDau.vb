@@ -39,9 +39,8 @@ Friend Class clsReplaceDau
         End If
 
         Dim result As New System.Text.StringBuilder
-        Dim arr = strInput
-        For i As Integer = 0 To arr.Length - 1
-            Dim ch = arr(i)
+        For i As Integer = 0 To strInput.Length - 1
+            Dim ch = strInput(i)
             If dict.ContainsKey(ch) = True Then
                 result.Append(dict.Item(ch))
             Else
