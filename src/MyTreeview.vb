@@ -24,7 +24,7 @@ Public Class MyTreeView
         MyBase.OnHandleCreated(e)
     End Sub
 
-    Private Sub MyTreeview1_MouseDown(sender As Object, e As Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
+    Private Sub MyTreeView_MouseDown(sender As Object, e As Windows.Forms.MouseEventArgs) Handles MyBase.MouseDown
 
         If e.Button = Windows.Forms.MouseButtons.Left Then
             Me.Refresh()
@@ -32,7 +32,7 @@ Public Class MyTreeView
 
     End Sub
 
-    Private Sub TreeView1_MouseMove(sender As System.Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
+    Private Sub MyTreeView_MouseMove(sender As System.Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseMove
 
         currentNode = Me.GetNodeAt(e.X, e.Y)
 
@@ -43,7 +43,7 @@ Public Class MyTreeView
         End If
     End Sub
 
-    Private Sub treeview1_drawnode(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawTreeNodeEventArgs) Handles Me.DrawNode
+    Private Sub MyTreeView_DrawNode(ByVal sender As Object, ByVal e As System.Windows.Forms.DrawTreeNodeEventArgs) Handles Me.DrawNode
 
         Dim aBrush As SolidBrush
         aBrush = New SolidBrush(ColorTranslator.FromHtml("#e9eef1"))
@@ -70,7 +70,7 @@ Public Class MyTreeView
 
        
     End Sub
-    Private Sub MyTreeview1_MouseWheel(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
+    Private Sub MyTreeView_MouseWheel(sender As Object, e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseWheel
 
     End Sub
 
@@ -85,7 +85,7 @@ Public Class MyTreeView
         Me.Timer1.Enabled = False
     End Sub
 
-    Private Sub MyTreeview1_NodeMouseClick(sender As Object, e As System.Windows.Forms.TreeNodeMouseClickEventArgs) Handles Me.NodeMouseClick
+    Private Sub MyTreeView_NodeMouseClick(sender As Object, e As System.Windows.Forms.TreeNodeMouseClickEventArgs) Handles Me.NodeMouseClick
 
         ' NodeMouseClick fires for any mouse button, so a right click also moves the selection to
         ' the clicked node.
